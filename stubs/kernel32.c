@@ -111,9 +111,10 @@ int CopyFileW(const WCHAR *lpExistingFileName, const WCHAR *lpNewFileName, int b
     struct stat st;
     int in = open(src, O_RDONLY), out = -1, ok = 0;
     ssize_t n = 0;
-    if (in >= 0 && !fstat(in, &st) && !S_ISDIR(st.st_mode))
-        out = open(dst, O_WRONLY | O_CREAT | O_TRUNC | (bFailIfExists ? O_EXCL : 0), st.st_mode & 0777);
-    if (in >= 0 && S_ISDIR(st.st_mode)) errno = EACCES;
+    if (in >= 0 && !fstat(in, &st)) {
+        if (S_ISDIR(st.st_mode)) errno = EACCES;
+        else out = open(dst, O_WRONLY | O_CREAT | O_TRUNC | (bFailIfExists ? O_EXCL : 0), st.st_mode & 0777);
+    }
     if (out >= 0) {
         while ((n = read(in, buf, sizeof buf)) > 0 && write(out, buf, n) == n) {}
         ok = n == 0;

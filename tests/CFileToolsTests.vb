@@ -1,4 +1,5 @@
 Public Class CFileToolsTests
+    Implements IDisposable
     Private m_sFolder As String = Path.Combine(Path.GetTempPath(), "CFileToolsTests_" + Guid.NewGuid().ToString("N"))
 
     <Fact>
@@ -30,5 +31,9 @@ Public Class CFileToolsTests
         Assert.Equal("\\?\C:\a\b.vsd", LongFilePathIO.GetLongWin32Path("C:\a\b.vsd"))
         Assert.Equal("\\?\UNC\srv\share\f", LongFilePathIO.GetLongWin32Path("\\srv\share\f"))
         Assert.Equal("\\?\C:\a\b.vsd", LongFilePathIO.GetLongWin32Path("\\?\C:\a\b.vsd"))
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If Directory.Exists(m_sFolder) Then Directory.Delete(m_sFolder, True)
     End Sub
 End Class

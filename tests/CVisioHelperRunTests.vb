@@ -1,5 +1,6 @@
 ' Starts the built VisioHelper.exe under mono, with the stand-ins beside it, as a user would.
 Public Class CVisioHelperRunTests
+    Implements IDisposable
     Private m_sFolder As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "VisioHelperRun_" + Guid.NewGuid().ToString("N"))).FullName
     Private m_sOutput As String
 
@@ -61,5 +62,9 @@ Public Class CVisioHelperRunTests
         Assert.Equal(1, RunHelper("-verb getinfo -src """ + Path.Combine(m_sFolder, "missing.vsdx") + """"))
         Assert.Contains("CloseHelperApp( 'FAIL!' )", m_sOutput)
         Assert.DoesNotContain("PageCount", m_sOutput)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If Directory.Exists(m_sFolder) Then Directory.Delete(m_sFolder, True)
     End Sub
 End Class
