@@ -66,8 +66,8 @@ static FILETIME filetime(time_t t) {
 intptr_t FindFirstFileW(const WCHAR *lpFileName, WIN32_FIND_DATAW *data) {
     char *path = posix_path(lpFileName);
     struct stat st;
-    int fd = stat(path, &st) ? -1 : open(path, O_PATH);
-    if (fd < 0) { fail(); free(path); return -1; }
+    int fd = open(path, O_PATH);
+    if (fd < 0 || fstat(fd, &st)) { fail(); if (fd >= 0) close(fd); free(path); return -1; }
     memset(data, 0, sizeof *data);
     data->dwFileAttributes = S_ISDIR(st.st_mode) ? 0x10 : 0x80; /* DIRECTORY or NORMAL */
     data->ftCreationTime = filetime(st.st_ctime);
@@ -96,8 +96,8 @@ intptr_t CreateFileW(const WCHAR *lpFileName, uint32_t dwDesiredAccess, uint32_t
                      uint32_t dwCreationDisposition, uint32_t dwFlagsAndAttributes, intptr_t hTemplateFile) {
     /* CREATE_NEW 1, CREATE_ALWAYS 2, OPEN_EXISTING 3, OPEN_ALWAYS 4, TRUNCATE_EXISTING 5 */
     static const int dispositions[] = { 0, O_CREAT | O_EXCL, O_CREAT | O_TRUNC, 0, O_CREAT, O_TRUNC };
-    int read = dwDesiredAccess & 0x90000001u, write = dwDesiredAccess & 0x50000002u; /* GENERIC_ALL, GENERIC_ and FILE_ bits */
-    int flags = (read && write ? O_RDWR : write ? O_WRONLY : O_RDONLY) | (dwCreationDisposition < 6 ? dispositions[dwCreationDisposition] : 0);
+    int reads = dwDesiredAccess & 0x90000001u, writes = dwDesiredAccess & 0x50000002u; /* GENERIC_ALL, GENERIC_ and FILE_ bits */
+    int flags = (reads && writes ? O_RDWR : writes ? O_WRONLY : O_RDONLY) | (dwCreationDisposition < 6 ? dispositions[dwCreationDisposition] : 0);
     char *path = posix_path(lpFileName);
     int fd = open(path, flags, 0666);
     if (fd < 0) fail();
