@@ -285,7 +285,7 @@ Class LongFilePathIO
     Shared Function PathExists(ByVal sPath As String) As Boolean
         Dim [find] As WIN32_FIND_DATAW
         Dim handleLong As IntPtr = Win32Interop.FindFirstFileW(LongFilePathIO.GetLongWin32Path(sPath), [find])
-        If (handleLong.ToInt32 = -1) Then
+        If (handleLong.ToInt64 = -1) Then
             Return False
         Else
             ' A search handle from FindFirstFileW is closed with FindClose, not CloseHandle.

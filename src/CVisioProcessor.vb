@@ -85,6 +85,7 @@ Friend Class CVisioProcessor
         ' CreateSubKey opens FileBlock if it exists and creates it otherwise.
         Dim hkeyFileBlock As Microsoft.Win32.RegistryKey = hkey.CreateSubKey("FileBlock", Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
         If IsNothing(hkeyFileBlock) Then
+            hkey.Close()
             SpannedMsgToLog("UnblockVisioFilesProcessing() failed")
             Return False
         End If
@@ -93,6 +94,8 @@ Friend Class CVisioProcessor
         hkeyFileBlock.SetValue("Visio2003Files", 0)
         hkeyFileBlock.SetValue("Visio2000Files", 0)
         hkeyFileBlock.SetValue("Visio50AndEarlierFiles", 0)
+        hkeyFileBlock.Close()
+        hkey.Close()
 
         SpannedMsgToLog("UnblockVisioFilesProcessing() succeed")
         Return True
@@ -234,9 +237,9 @@ Friend Class CVisioProcessor
         End Try
 
 Cleanup:
-        ' Uses the same nVersion > 5 test as the save, so the values are restored only for
-        ' versions that have these properties.
-        If nVersion > 5 Then
+        ' Uses the same tests as the save, so the values are restored only where they were saved:
+        ' for an instance created here, of a version that has these properties.
+        If nVersion > 5 And GetCOMServerCreationStatus() = iCOMServerCreationStatus.nCreateObject Then
             Visio.EventsEnabled = nEvents
             Visio.ScreenUpdating = nScreenUpdating
         End If
@@ -352,6 +355,7 @@ Cleanup:
     Private Function ExportVisioFile(ByRef VisioDoc As Object, ByVal requestRange As CRange) As Boolean
         Dim Pages As Object = VisioDoc.Pages
         Dim DocRange As New CRange(1, Pages.Count)
+        Dim nPagesBefore As Int32 = m_ProcessedPagesCounter
 
         Dim bIncludeDocumentProperties As Boolean = True
         Dim bIncludeStructureForAccessibility As Boolean = True
@@ -401,8 +405,8 @@ Cleanup:
             End If
         End If
 
-        ' Success is judged from the cumulative counter across all ranges processed so far.
-        Dim bSuccess As Boolean = m_ProcessedPagesCounter > 0
+        ' Success means that this range counted pages.
+        Dim bSuccess As Boolean = m_ProcessedPagesCounter > nPagesBefore
 
         If bSuccess = True Then
             SpannedMsgToLog("  ExportVisioFile(): Document is exported to '" + l_sLocalPath + "' (" + GetFileLength(l_sLocalPath).ToString() + " bytes).")
@@ -410,7 +414,7 @@ Cleanup:
             ' return value.
             bSuccess = MoveFile(l_sLocalPath, sTempOutputFilePath)
         Else
-            RemoveFile(sTempOutputFilePath)
+            RemoveFile(l_sLocalPath)
             ErrorMsgToLog("  ExportVisioFile(): Document export attempt failed!'")
         End If
         Return bSuccess

@@ -45,14 +45,18 @@ Public Class CVisioHelperRunTests
     End Sub
 
     <Fact>
-    Public Sub ConvertKeepsAnExistingFileWithoutOverwrite()
+    Public Sub ConvertKeepsAnExistingFileItDoesNotReplace()
         Dim sOut As String = Path.Combine(m_sFolder, "out.pdf")
+        Dim sDrawing As String = MakeDrawing(5)
         File.WriteAllText(sOut, "kept")
-        Assert.Equal(0, RunHelper("-verb convert -src """ + MakeDrawing(5) + """ -outfmt pdf/a -outfile """ + sOut + """"))
+        Assert.Equal(0, RunHelper("-verb convert -src """ + sDrawing + """ -outfmt pdf/a -outfile """ + sOut + """"))
         Assert.Equal("kept", File.ReadAllText(sOut))
         Dim sExport As String = File.ReadAllText(Path.Combine(m_sFolder, "out(1).pdf"))
         Assert.Contains("format=PDF" + vbLf + "pdfa=True" + vbLf + "pages=1-5", sExport)
         Assert.Contains("PageCount=5", m_sOutput)
+        ' With -overwrite 1, a range outside the drawing exports nothing and replaces nothing.
+        Assert.Equal(1, RunHelper("-verb convert -src """ + sDrawing + """ -outfmt pdf -outfile """ + sOut + """ -overwrite 1 -prange 9"))
+        Assert.Equal("kept", File.ReadAllText(sOut))
     End Sub
 
     <Fact>
