@@ -381,10 +381,10 @@ Cleanup:
         'Фукция Export не может писать по сетевым путям
         Dim l_sLocalPath As String = CreateUnicueFileName(CombinePath(GetHelperFolderPath(), GetFileNameExt(sTempOutputFilePath)), True)
 
-        ' The fourth argument 0 exports all pages and leaves out the page bounds. 1 exports
-        ' FromPage..ToPage, which mirrors visPrintAll and visPrintFromTo.
+        ' The fourth argument is the page range: visPrintAll leaves out the page bounds, and
+        ' visPrintFromTo exports FromPage..ToPage.
         If requestRange.m_nFirst = 0 And requestRange.m_nLast = -1 Then
-            VisioDoc.ExportAsFixedFormat(nOutputFormatCode, l_sLocalPath, 1, 0, , , m_bBWMode, _
+            VisioDoc.ExportAsFixedFormat(nOutputFormatCode, l_sLocalPath, 1, visPrintAll, , , m_bBWMode, _
                                          bIncludeDocumentProperties, _
                                          bIncludeStructureForAccessibility, _
                                          bIncludeHiddenPage, _
@@ -395,7 +395,7 @@ Cleanup:
         Else
             Dim requestedRange As CRange = requestRange.IntersectionWith(DocRange)
             If Not IsNothing(requestedRange) Then
-                VisioDoc.ExportAsFixedFormat(nOutputFormatCode, l_sLocalPath, 1, 1, _
+                VisioDoc.ExportAsFixedFormat(nOutputFormatCode, l_sLocalPath, 1, visPrintFromTo, _
                                              requestedRange.m_nFirst, requestedRange.m_nLast, m_bBWMode, _
                                              bIncludeDocumentProperties, _
                                              bIncludeStructureForAccessibility, _
