@@ -283,13 +283,13 @@ Class LongFilePathIO
     End Function
 
     Shared Function PathExists(ByVal sPath As String) As Boolean
-        Dim [find] As WIN32_FIND_DATAW
-        Dim handleLong As IntPtr = Win32Interop.FindFirstFileW(LongFilePathIO.GetLongWin32Path(sPath), [find])
-        If (handleLong.ToInt64 = -1) Then
+        Dim findData As WIN32_FIND_DATAW
+        Dim hFind As IntPtr = Win32Interop.FindFirstFileW(LongFilePathIO.GetLongWin32Path(sPath), findData)
+        If (hFind.ToInt64 = -1) Then
             Return False
         Else
             ' A search handle from FindFirstFileW is closed with FindClose, not CloseHandle.
-            Win32Interop.FindClose(handleLong)
+            Win32Interop.FindClose(hFind)
             Return True
         End If
     End Function
@@ -329,10 +329,10 @@ Class LongFilePathIO
             ' a missing or locked one.
             Return 0
         Else
-            Dim lpcbFileLow As Long = 0
-            Dim bOK As Boolean = Win32Interop.GetFileSizeEx(hFile, lpcbFileLow)
+            Dim lFileSize As Long = 0
+            Win32Interop.GetFileSizeEx(hFile, lFileSize)
             Win32Interop.CloseHandle(hFile)
-            Return lpcbFileLow
+            Return lFileSize
         End If
     End Function
 End Class
