@@ -67,8 +67,7 @@ Class CCmdLineParser
         ' opaque black.
         Dim rgb As String = GetFeatureValue(sFeature, nDefault.ToArgb.ToString)
         Dim rgbInt As Integer = Convert.ToInt32(rgb)
-        Dim Color As Color = Color.FromArgb(rgbInt)
-        Return Color
+        Return Color.FromArgb(rgbInt)
     End Function
 
     Public Function GetPositionFeatureValue(ByVal sFeature As String, ByVal sDefault As String) As Position
