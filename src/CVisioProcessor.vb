@@ -323,7 +323,7 @@ Cleanup:
 
             For I As Int32 = 0 To nRanges - 1
                 Dim rItem As CRange = m_PagesRange.GeItem(I)
-                Dim requestedRange As CRange = (New CRange(rItem.m_nFirst, rItem.m_nLast)).IntersectionWith(New CRange(1, Pages.Count))
+                Dim requestedRange As CRange = rItem.IntersectionWith(New CRange(1, Pages.Count))
                 If Not IsNothing(requestedRange) Then
                     ' Counts pages × copies without printing anything.
                     m_ProcessedPagesCounter += (requestedRange.Length() * m_nCopiesToPrint)
