@@ -109,11 +109,11 @@ Friend Class CVisioProcessor
         Dim nPos As Object = VisioApp.Version.IndexOfAny({","c, "."c}) 'Поиск запятой перед первым символом, уточняющим версию приложения
         Dim sVersion As Object = VisioApp.Version.Substring(0, nPos)
 
-        Dim sMajorVersionNumber As Int32 = Convert.ToInt32(sVersion)
-        Select Case sMajorVersionNumber
+        Dim nMajorVersionNumber As Int32 = Convert.ToInt32(sVersion)
+        Select Case nMajorVersionNumber
             ' Results of 5 or less are raw major numbers, so callers test nVersion > 5 for
             ' Visio 2000 and later. Unlisted majors such as 7 or 13 fall through to -1.
-            Case Is <= 5 : Return sMajorVersionNumber '5 : Visio 4, 4 : Visio 3
+            Case Is <= 5 : Return nMajorVersionNumber '5 : Visio 4, 4 : Visio 3
             Case 6 : Return 2000 'Visio 2000
 
             Case 10 : Return 2002 'Visio 2002
